@@ -131,6 +131,14 @@ Friend Module basPxFunctions
 
     End Function
 
+    ''' <summary>
+    ''' The SETTING form: VB passes ParamArray arguments ByVal, so this form takes its two
+    ''' trailing arguments ByRef for the position to come back.
+    ''' </summary>
+    Function Locate(ByRef sFind, ByRef sSep, ByRef sStringIn, ByRef d0, ByRef d1) As Boolean
+        Locate = PxFns.Locate(sFind, sSep, sStringIn, d0, d1)
+    End Function
+
     Function Col1() As Integer
         Col1 = PxFns.Col1
     End Function

@@ -18,6 +18,7 @@ Module basPxLibrary
     Public MatWriteSafety As Boolean
 
     Public Sub Debuglog(ByRef s)
+        If gbDebugLog Then System.Diagnostics.Trace.WriteLine(s)
     End Sub
 
     Function WhoPickFormat()
@@ -1044,6 +1045,7 @@ S200:
         ReDim aData(nCount)
         For i = 1 To nCount
             s = SelectResult(i, 0)
+            sItem = Field(Extract(sQueryResult, 3, 0, 0), Chr(253), i)
             ' Builds a dictionary-like item from the engine's column header. The header is split
             ' on Chr(250): part 1 is the heading, part 3 the conversion (placed in attribute 7),
             ' and part 2 is the justification letter followed by the width. Example: part 2 "R15"

@@ -1,6 +1,7 @@
 Public Class BP
     Public WriteOnly Property CallBack() 'Don't change this interface please
         Set(ByVal NewValue)
+            System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
             UserPort = NewValue
             PxFns = New interop.pixieengine.FunctionsClass
         End Set
