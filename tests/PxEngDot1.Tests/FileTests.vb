@@ -103,7 +103,7 @@ Public Class FileTests
     <Fact>
     Public Sub ArraysRoundTripThroughItems()
         Dim h As New Harness
-        h.Put("cust", "c0", "")
+        Directory.CreateDirectory(Path.Combine(h.Folder, "cust"))
         Dim fv As Object = Nothing
         OOPen("cust", fv)
         Dim aOut() As Object = {"zero", "x", "", "z"}
