@@ -5,6 +5,7 @@
 ' a text file per item, an attribute per line), item locks between ports, the engine commands that
 ' the library sends, and the active select list.
 Imports System.IO
+Imports System.Text.RegularExpressions
 
 Namespace interop.pixieengine
 
@@ -188,7 +189,7 @@ Namespace interop.pixieengine
         End Function
 
         Public Function RsOOpen(sQuery As Object, ByRef rst As ADODB.Recordset) As Boolean Implements Port.RsOOpen
-            Dim oFrom As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(sQuery & "", "\bFROM\s+(\S+)", Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Dim oFrom As Match = Regex.Match(sQuery & "", "\bFROM\s+(\S+)", RegexOptions.IgnoreCase)
             msErrorDetail = ""
             If Not oFrom.Success OrElse Not Directory.Exists(FolderPath(oFrom.Groups(1).Value)) Then Return Fail("No table in '" & sQuery & "'")
             rst = New ADODB.Recordset
@@ -213,8 +214,9 @@ Namespace interop.pixieengine
                     If sName = "11" Then Return CStr(msList.Count)
                 Case "DELETE"
                     If UCase(sName) = "FROM" AndAlso aWords.Length > 2 Then sName = aWords(2)
-                    If Directory.Exists(FolderPath(sName)) Then
-                        Dim aFiles() As String = Directory.GetFiles(FolderPath(sName))
+                    Dim sFolder As String = FolderPath(sName)
+                    If Directory.Exists(sFolder) Then
+                        Dim aFiles() As String = Directory.GetFiles(sFolder)
                         For Each sFile As String In aFiles
                             File.Delete(sFile)
                         Next
