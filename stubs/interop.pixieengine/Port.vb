@@ -200,10 +200,12 @@ Namespace interop.pixieengine
 
         ''' <summary>
         ''' WHO, SYSTEM DATASTORE, SYSTEM 11, DELETE name * and DELETE FROM name, and the select and
-        ''' report verbs; "ERROR" with ErrorDetail for anything else.
+        ''' report verbs, where "DICT name" stands for the file's dictionary; "ERROR" with ErrorDetail
+        ''' for anything else.
         ''' </summary>
         Public Function ExecutePS(sCmd As Object) As String Implements Port.ExecutePS
             Dim aWords() As String = CStr(sCmd & "").Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+            If aWords.Length > 2 AndAlso UCase(aWords(1)) = "DICT" Then aWords = {aWords(0), "DICT " & aWords(2)}.Concat(aWords.Skip(3)).ToArray
             Dim sName As String = If(aWords.Length > 1, aWords(1), "")
             msErrorDetail = ""
             Select Case If(aWords.Length > 0, UCase(aWords(0)), "")

@@ -57,6 +57,14 @@ Public Class ReportTests
     End Sub
 
     <Fact>
+    Public Sub ExecuteQueryListsADictionary()
+        Dim sTable As Object = Nothing, sAlert As Object = Nothing
+        ExecuteQuery("LIST dict cust", sTable, sAlert, ",")
+        Assert.Equal("", CStr(sAlert))
+        Assert.Equal("ItemIDýLý15" & vbCr & "AMOUNT" & vbCr & "NAME" & vbCr & "PRICE" & vbCr & "QTY" & vbCr & "RATE" & vbCr & "REGION", CStr(sTable))
+    End Sub
+
+    <Fact>
     Public Sub ExecuteQueryAlertsStopTheReport()
         Dim sTable As Object = Nothing, sAlert As Object = Nothing
         ExecuteQuery("LIST cust NAME", sTable, sAlert, "HTML", 1)
@@ -96,6 +104,8 @@ Public Class ReportTests
         Assert.Matches("^\d+ " & UCase(Path.GetFileName(h.Folder)) & " \S+$", CStr(WhoPickFormat()))
         Assert.True(ClearFile("cust"))
         Assert.Empty(Directory.GetFiles(Path.Combine(h.Folder, "cust")))
+        Assert.True(ClearFile("DICT cust"))
+        Assert.Empty(Directory.GetFiles(Path.Combine(h.Folder, "cust_dict")))
         h.Put("cust", "c1", "Ann")
         h.Port.DataStore = "SQL1"
         Assert.True(ClearFile("cust"))
