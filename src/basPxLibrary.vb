@@ -40,12 +40,12 @@ Module basPxLibrary
     Public Sub DData(ParamArray MockInput() As Object)
         Dim sMockInput As String
         ' The arguments of one call become Chr(254)-separated answers for IInput. A later call
-        ' adds its answers after a vbCr.
+        ' adds its answers after another Chr(254).
         sMockInput = Join(MockInput, Chr(254))
         If gsMockInput = "" Then
             gsMockInput = sMockInput
         Else
-            gsMockInput = gsMockInput & vbCr & sMockInput
+            gsMockInput = gsMockInput & Chr(254) & sMockInput
         End If
     End Sub
     Public Sub DDataClear()
@@ -340,9 +340,10 @@ Module basPxLibrary
                 End If
                 bCache = RRead
 
-                ' Only items from the files listed below are added to the cache, chosen by the
-                ' second dot-separated field of the file variable, compared in lower case.
+                ' Only items that were read, from the files listed below, are added to the cache,
+                ' chosen by the second dot-separated field of the file variable, compared in lower case.
                 sFVOnly = LCase(Field(FileVariable, ".", 2))
+                If Not RRead Then sFVOnly = ""
                 Select Case sFVOnly
                     Case "table", "table_px", "w3html", "syscon", "w3syscon", "w3guests"
                         ' Appending the key with position -1 makes the new key the last attribute
@@ -789,7 +790,7 @@ S200:
                 End If
                 If bAddIDCol = 1 Then aJust(0) = sItemID
                 m = 1
-                bBreak = False
+                bSubTotals = False
 
                 'Prepare arrays with data:
                 For i = 1 To nCount
@@ -811,8 +812,8 @@ S200:
                             If bTotals Then
                                 If (Extract(aData(i), 4, 0, 0) = "Tø") Then
                                     For x = 1 To DCount(sNewBrk, Chr(253))
-                                        aTotals(i, 0) += Val(sNewBrk)
-                                        aTotals(i, 1) += Val(sNewBrk)
+                                        aTotals(i, 0) += Val(Extract(sNewBrk, 1, x, 0))
+                                        aTotals(i, 1) += Val(Extract(sNewBrk, 1, x, 0))
                                     Next
                                 End If
 
@@ -1108,7 +1109,7 @@ S200:
             ' Column 0 of SelectResult holds the item ID of the row.
             aJust(0) = SelectResult(0, nItemCount)
             m = 1
-            bBreak = False
+            bSubTotals = False
 
             'Prepare arrays with data:
             For i = 1 To nCount
@@ -1118,8 +1119,8 @@ S200:
                 If bTotals Then
                     If (Extract(aData(i), 4, 0, 0) = "Tø") Then
                         For x = 1 To DCount(sNewBrk, Chr(253))
-                            aTotals(i, 0) += Val(sNewBrk)
-                            aTotals(i, 1) += Val(sNewBrk)
+                            aTotals(i, 0) += Val(Extract(sNewBrk, 1, x, 0))
+                            aTotals(i, 1) += Val(Extract(sNewBrk, 1, x, 0))
                         Next
                     End If
 

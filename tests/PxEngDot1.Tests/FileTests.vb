@@ -55,6 +55,7 @@ Public Class FileTests
         Assert.Equal("new" & vbLf & "2nd" & vbLf, File.ReadAllText(Path.Combine(h.Folder, "w3html", "page")))
         Assert.True(Delete(fv, "page"))
         Assert.False(RRead(sItem, fv, "page"))
+        Assert.False(RRead(sItem, fv, "page"))
         RRead(sItem, fv, "menu")
         Assert.Equal("m1", CStr(sItem))
 

@@ -54,6 +54,13 @@ Public Class ReportTests
         Dim sTable As Object = Nothing, sAlert As Object = Nothing
         ExecuteQuery("LIST  cust BREAK-ON REGION TOTAL QTY ID-SUPP", sTable, sAlert, "|")
         Assert.Equal("Regionýý10|QtyýRý10" & vbCr & "N|2" & vbCr & "SubTotal(s)|2" & vbCr & "S|3" & vbCr & "SubTotal(s)|3" & vbCr & "TOTAL(S)|" & vbCr & "|5", CStr(sTable))
+        h.Put("cust", "c3", "Cy", "4ý5", "100", "W")
+        h.Put("cust", "c4", "Di", "1", "100", "W")
+        ExecuteQuery("LIST cust BREAK-ON REGION TOTAL QTY ID-SUPP", sTable, sAlert, "|")
+        Assert.EndsWith("S|3" & vbCr & "SubTotal(s)|3" & vbCr & "W|4" & vbCr & "|5" & vbCr & "W|1" & vbCr & "SubTotal(s)|10" & vbCr & "TOTAL(S)|" & vbCr & "|15", CStr(sTable))
+        gsDataStore = "MV1"
+        ExecuteQuery("LIST cust BREAK-ON REGION TOTAL QTY", sTable, sAlert, "|")
+        Assert.EndsWith("c2|S|3" & vbCr & "SubTotal(s)||3" & vbCr & "c3|W|4" & vbCr & "||5" & vbCr & "c4|W|1" & vbCr & "SubTotal(s)||10" & vbCr & "TOTAL(S)||" & vbCr & "||15", CStr(sTable))
     End Sub
 
     <Fact>
