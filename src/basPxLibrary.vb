@@ -340,8 +340,8 @@ Module basPxLibrary
                 End If
                 bCache = RRead
 
-                ' Only items that were read, from the files listed below, are added to the cache,
-                ' chosen by the second dot-separated field of the file variable, compared in lower case.
+                ' Only items that were read, from the files listed below, are added to the cache, chosen
+                ' by the second dot-separated field of the file variable, compared in lower case.
                 sFVOnly = LCase(Field(FileVariable, ".", 2))
                 If Not RRead Then sFVOnly = ""
                 Select Case sFVOnly
