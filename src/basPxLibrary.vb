@@ -604,9 +604,9 @@ S200:
         Dim x As Integer
         Dim nAttr As Integer
         Dim nCount As Integer
-        Dim nBreak As Integer
+        Dim nValues As Integer
         Dim nNotRRead As Integer
-        Dim nWhere As Integer
+        Dim nWidth As Integer
         Dim nItemCount As Integer
         Dim bAddIDCol As Integer
         Dim s As String
@@ -615,7 +615,7 @@ S200:
         Dim sFType As String
         Dim sItem As String
         Dim sAll As String
-        Dim sOldParagraph As String
+        Dim sFields As String
         Dim sData As String
         Dim sFileVariable As String
         Dim sFVDict As String
@@ -625,8 +625,8 @@ S200:
         Dim bSubTotals As Boolean
         Dim bBreak As Boolean
         Dim bTotals As Boolean
-        Dim aHead() As String
-        Dim aJust() As String
+        Dim aJustify() As String
+        Dim aRow() As String
         Dim aData() As String
         Dim aBreaks() As String
         Dim aTotals(,) As System.Decimal
@@ -635,7 +635,7 @@ S200:
         Dim sQueryResult As String = ExecutePS(sQuery)
         ExecuteQuery = sQueryResult
 
-        sOldParagraph = Extract(sQueryResult, 3, 0, 0)
+        sFields = Extract(sQueryResult, 3, 0, 0)
         ' The sentence tokens from attribute 6 are wrapped in "ý" so that the TOTAL and BREAK-ON
         ' searches match whole tokens only.
         sAll = "ý" & Extract(sQueryResult, 6, 0, 0) & "ý"
@@ -666,13 +666,13 @@ S200:
             OOPen("DICT " & sTable, sFVDict)
 
             'Get the attributes/fields and build the report
-            nCount = DCount(sOldParagraph, Chr(253))
+            nCount = DCount(sFields, Chr(253))
             If (nCount >= 1) Then
                 ' Attribute 3 of the reply lists the requested fields separated by Chr(253). Each
                 ' one is resolved to a dictionary item held in aData(1..nCount).
                 ReDim aData(nCount)
                 For nAttr = 1 To nCount
-                    sItem = Field(sOldParagraph, Chr(253), nAttr)
+                    sItem = Field(sFields, Chr(253), nAttr)
                     ' Fallbacks when no dictionary item has this name: retry with "." replaced by
                     ' "_", or, for a name like "A7", build a minimal item that shows attribute 7
                     ' under the heading "A7".
@@ -751,9 +751,9 @@ S200:
             End If
 
             ' bAddIDCol is 0 or 1 and shifts every column index: field i goes into slot i - 1 +
-            ' bAddIDCol of aHead and aJust, with slot 0 holding the ID when it is shown.
-            ReDim aHead(nCount - 1 + bAddIDCol)
-            ReDim aJust(nCount - 1 + bAddIDCol)
+            ' bAddIDCol of aJustify and aRow, with slot 0 holding the ID when it is shown.
+            ReDim aJustify(nCount - 1 + bAddIDCol)
+            ReDim aRow(nCount - 1 + bAddIDCol)
             ReDim aBreaks(nCount)
             ' aTotals(i, 0) is the grand total of field i. aTotals(i, 1) is the running subtotal,
             ' set back to 0 each time a subtotal line is written.
@@ -763,17 +763,17 @@ S200:
                 ' number (0 means the item ID), 3 the heading, 7 the conversion, 8 the
                 ' correlative, 9 the justification ("R" aligns right) and 10 the width percent. A
                 ' width of 0 becomes 10.
-                nWhere = Val(Extract(aData(i), 10, 0, 0))
-                aHead(i - 1 + bAddIDCol) = Extract(aData(i), 9, 0, 0)
-                If (nWhere = 0) Then nWhere = 10
+                nWidth = Val(Extract(aData(i), 10, 0, 0))
+                aJustify(i - 1 + bAddIDCol) = Extract(aData(i), 9, 0, 0)
+                If (nWidth = 0) Then nWidth = 10
                 If sDelimiter = "HTML" Then
-                    sb.Append("<td valign=top style=""width:" & nWhere & "%"">" & System.Net.WebUtility.HtmlEncode(CStr(Extract(aData(i), 3, 1, 0))) & "</td>")
+                    sb.Append("<td valign=top style=""width:" & nWidth & "%"">" & System.Net.WebUtility.HtmlEncode(CStr(Extract(aData(i), 3, 1, 0))) & "</td>")
                 Else
                     If (i > 1 Or bAddIDCol = 1) Then sb.Append(sDelimiter)
                     ' A delimited header cell is the heading, then Chr(253), the justification,
                     ' Chr(253) and the width. Any Chr(253) inside the heading is changed to
                     ' Chr(252) so the cell keeps three parts.
-                    sb.Append(Replace(Extract(aData(i), 3, 0, 0), Chr(253), Chr(252)) & Chr(253) & aHead(i - 1 + bAddIDCol) & Chr(253) & nWhere)
+                    sb.Append(Replace(Extract(aData(i), 3, 0, 0), Chr(253), Chr(252)) & Chr(253) & aJustify(i - 1 + bAddIDCol) & Chr(253) & nWidth)
                 End If
             Next
             If sDelimiter = "HTML" Then sb.Append("</tr>" & vbNewLine)
@@ -788,7 +788,7 @@ S200:
                     sAlert = "ERROR [914] Item '" & sItemID & "' not found in table/file '" & sTable & "'"
                     Exit Do
                 End If
-                If bAddIDCol = 1 Then aJust(0) = sItemID
+                If bAddIDCol = 1 Then aRow(0) = sItemID
                 m = 1
                 bSubTotals = False
 
@@ -840,7 +840,7 @@ S200:
 
                                             If sDelimiter = "HTML" Then
                                                 If s = "" Then s = "&nbsp;"
-                                                If (aHead(l) = "R") Then
+                                                If (aJustify(l) = "R") Then
                                                     sb.Append("<td align=right>" & s & "</td>")
                                                 Else
                                                     sb.Append("<td>" & s & "</td>")
@@ -869,11 +869,11 @@ S200:
 
                             'Account for Multivalue fields:
                             If (InStr(sNewBrk, Chr(253)) <> 0) Then
-                                nBreak = DCount(sNewBrk, Chr(253))
-                                If (nBreak > m) Then m = nBreak
+                                nValues = DCount(sNewBrk, Chr(253))
+                                If (nValues > m) Then m = nValues
                             End If
                     End Select
-                    aJust(i - 1 + bAddIDCol) = sNewBrk
+                    aRow(i - 1 + bAddIDCol) = sNewBrk
                 Next
 
                 'Build report Item line(s):
@@ -892,11 +892,11 @@ S200:
                     End If
 
                     For l = 0 To nCount - 1 + bAddIDCol
-                        s = Extract(aJust(l), 1, k, 0)
+                        s = Extract(aRow(l), 1, k, 0)
                         If (sDelimiter = "HTML") Then
                             s = System.Net.WebUtility.HtmlEncode(s)
                             If s = "" Then s = "&nbsp;"
-                            If (aHead(l) = "R") Then
+                            If (aJustify(l) = "R") Then
                                 sb.Append("<td align=right>" & s & "</td>")
                             Else
                                 sb.Append("<td>" & s & "</td>")
@@ -939,7 +939,7 @@ S200:
 
                     If sDelimiter = "HTML" Then
                         If s = "" Then s = "&nbsp;"
-                        If (aHead(l) = "R") Then
+                        If (aJustify(l) = "R") Then
                             sb.Append("<td align=right>" & s & "</td>")
                         Else
                             sb.Append("<td>" & s & "</td>")
@@ -976,7 +976,7 @@ S200:
 
                     If sDelimiter = "HTML" Then
                         If s = "" Then s = "&nbsp;"
-                        If (aHead(l) = "R") Then
+                        If (aJustify(l) = "R") Then
                             sb.Append("<td align=right>" & s & "</td>")
                         Else
                             sb.Append("<td>" & s & "</td>")
@@ -1010,9 +1010,9 @@ S200:
         Dim m As Integer
         Dim x As Integer
         Dim nCount As Integer
-        Dim nBreak As Integer
-        Dim nWhere As Integer
-        Dim nParaEnd As Integer
+        Dim nValues As Integer
+        Dim nWidth As Integer
+        Dim nRows As Integer
         Dim nItemCount As Integer
         Dim bAddIDCol As Integer
         Dim s As String
@@ -1023,8 +1023,8 @@ S200:
         Dim bSubTotals As Boolean
         Dim bBreak As Boolean
         Dim bTotals As Boolean
-        Dim aHead() As String
-        Dim aJust() As String
+        Dim aJustify() As String
+        Dim aRow() As String
         Dim aData() As String
         Dim aBreaks() As String
         Dim aTotals(,) As System.Decimal
@@ -1039,7 +1039,7 @@ S200:
         ' rows in attribute 2. Cell values come from SelectResult(field, row), and row 0 holds the
         ' headers.
         nCount = Extract(sQueryResult, 1, 0, 0)
-        nParaEnd = Extract(sQueryResult, 2, 0, 0)
+        nRows = Extract(sQueryResult, 2, 0, 0)
         sAll = "ý" & Extract(sQueryResult, 6, 0, 0) & "ý"
 
         'Get the attributes/fields and build the report
@@ -1081,19 +1081,19 @@ S200:
         ' The item ID column is always shown here. ID-SUPP is not checked in this branch.
         bAddIDCol = 1
 
-        ReDim aHead(nCount - 1 + bAddIDCol)
-        ReDim aJust(nCount - 1 + bAddIDCol)
+        ReDim aJustify(nCount - 1 + bAddIDCol)
+        ReDim aRow(nCount - 1 + bAddIDCol)
         ReDim aBreaks(nCount)
         ReDim aTotals(nCount, 1)
         For i = 1 To nCount
-            nWhere = Val(Extract(aData(i), 10, 0, 0))
-            aHead(i - 1 + bAddIDCol) = Extract(aData(i), 9, 0, 0)
-            If (nWhere = 0) Then nWhere = 10
+            nWidth = Val(Extract(aData(i), 10, 0, 0))
+            aJustify(i - 1 + bAddIDCol) = Extract(aData(i), 9, 0, 0)
+            If (nWidth = 0) Then nWidth = 10
             If sDelimiter = "HTML" Then
-                sb.Append("<td valign=top style=""width:" & nWhere & "%"">" & System.Net.WebUtility.HtmlEncode(CStr(Extract(aData(i), 3, 1, 0))) & "</td>")
+                sb.Append("<td valign=top style=""width:" & nWidth & "%"">" & System.Net.WebUtility.HtmlEncode(CStr(Extract(aData(i), 3, 1, 0))) & "</td>")
             Else
                 If (i > 1 Or bAddIDCol = 1) Then sb.Append(sDelimiter)
-                sb.Append(Replace(Extract(aData(i), 3, 0, 0), Chr(253), Chr(252)) & Chr(253) & aHead(i - 1 + bAddIDCol) & Chr(253) & nWhere)
+                sb.Append(Replace(Extract(aData(i), 3, 0, 0), Chr(253), Chr(252)) & Chr(253) & aJustify(i - 1 + bAddIDCol) & Chr(253) & nWidth)
             End If
         Next
         If sDelimiter = "HTML" Then sb.Append("</tr>" & vbNewLine)
@@ -1103,11 +1103,11 @@ S200:
         Do
             ' Stops after exactly the number of rows the reply announced. ReadNext is not used on
             ' this path.
-            If (nItemCount = nParaEnd) Then Exit Do
+            If (nItemCount = nRows) Then Exit Do
 
             nItemCount += 1
             ' Column 0 of SelectResult holds the item ID of the row.
-            aJust(0) = SelectResult(0, nItemCount)
+            aRow(0) = SelectResult(0, nItemCount)
             m = 1
             bSubTotals = False
 
@@ -1147,7 +1147,7 @@ S200:
 
                                 If sDelimiter = "HTML" Then
                                     If s = "" Then s = "&nbsp;"
-                                    If (aHead(l) = "R") Then
+                                    If (aJustify(l) = "R") Then
                                         sb.Append("<td align=right>" & s & "</td>")
                                     Else
                                         sb.Append("<td>" & s & "</td>")
@@ -1164,10 +1164,10 @@ S200:
 
                 'Account for Multivalue fields:
                 If (InStr(sNewBrk, Chr(253)) <> 0) Then
-                    nBreak = DCount(sNewBrk, Chr(253))
-                    If (nBreak > m) Then m = nBreak
+                    nValues = DCount(sNewBrk, Chr(253))
+                    If (nValues > m) Then m = nValues
                 End If
-                aJust(i - 1 + bAddIDCol) = sNewBrk
+                aRow(i - 1 + bAddIDCol) = sNewBrk
             Next
 
             'Build report Item line(s):
@@ -1184,11 +1184,11 @@ S200:
                 End If
 
                 For l = 0 To nCount - 1 + bAddIDCol
-                    s = Extract(aJust(l), 1, k, 0)
+                    s = Extract(aRow(l), 1, k, 0)
                     If (sDelimiter = "HTML") Then
                         s = System.Net.WebUtility.HtmlEncode(s)
                         If s = "" Then s = "&nbsp;"
-                        If (aHead(l) = "R") Then
+                        If (aJustify(l) = "R") Then
                             sb.Append("<td align=right>" & s & "</td>")
                         Else
                             sb.Append("<td>" & s & "</td>")
@@ -1230,7 +1230,7 @@ S200:
 
                 If sDelimiter = "HTML" Then
                     If s = "" Then s = "&nbsp;"
-                    If (aHead(l) = "R") Then
+                    If (aJustify(l) = "R") Then
                         sb.Append("<td align=right>" & s & "</td>")
                     Else
                         sb.Append("<td>" & s & "</td>")
@@ -1267,7 +1267,7 @@ S200:
 
                 If sDelimiter = "HTML" Then
                     If s = "" Then s = "&nbsp;"
-                    If (aHead(l) = "R") Then
+                    If (aJustify(l) = "R") Then
                         sb.Append("<td align=right>" & s & "</td>")
                     Else
                         sb.Append("<td>" & s & "</td>")
