@@ -148,9 +148,8 @@ Friend Module basPxFunctions
     End Function
 
     Function Num(ByVal s As String)
-        Dim c As Boolean = True
         ' An empty string counts as numeric and returns 1.
-        If (s = "" OrElse IsNumeric(s)) = c Then
+        If s = "" OrElse IsNumeric(s) Then
             Num = 1
         Else
             Num = 0

@@ -20,26 +20,23 @@ Friend Module basPxLibAdd
         'INTENT: Allow the evaluation of prior to post item values, in effect replacing their server side data value with something else for the sake of the server side validation step where the value will be displayed and the user can decide whether to accept or replace their values as they see fit. The impetus came from the need to place the correlative answers before all other questions.
 
         Dim sVal As String, sAltVal As String
-        Dim lAttr As Integer, lVal As Integer, lSubVal As Integer
-        Dim i As Integer, a() As String, sPrior As String, sPost As String, sSepChar As String, sdItemNP As String, k As Integer
+        Dim lVal As Integer
+        Dim i As Integer, a() As String, sOperator As String, sdItemNP As String, k As Integer
 
         ' Several codes are applied in order, each one's output becoming the next one's input.
         If InStr(sProcessCode, Chr(253)) Then ' ********************* MV version ***************************
             For i = 1 To DCount(sProcessCode, Chr(253))
-                sVal = CStr(CORRELATIVE_EVAL(sQVal, Field(sProcessCode, Chr(253), i), sdItem, sId, sFV))
-                sQVal = sVal
+                sQVal = CORRELATIVE_EVAL(sQVal, Field(sProcessCode, Chr(253), i), sdItem, sId, sFV)
             Next
             CORRELATIVE_EVAL = sQVal
             Exit Function
         End If
 
-        lVal = CInt(DCount(sQVal, Chr(253)))
-        ' Comparing with Nothing tests for 0, so a count of 0 still gets one pass.
-        If lVal = Nothing Then lVal = 1 ' just string val, not really MV yet
+        lVal = DCount(sQVal, Chr(253))
+        If lVal = 0 Then lVal = 1 ' just string val, not really MV yet
 
         For i = 1 To lVal
             sdItemNP = Field(sQVal, Chr(253), i)  'MV'd portion of string (maintained for vals > 1)
-            sPrior = UCase(sProcessCode)
 
             ' The prefix test is case-sensitive. Format is CUSTOMA;start;op;operand..., evaluated
             ' left to right without precedence, so CUSTOMA;10;+;5;*;2 gives 30. The result ignores
@@ -49,16 +46,16 @@ Friend Module basPxLibAdd
                 sVal = a(1)
                 ' A trailing operator with no operand is skipped.
                 For k = 3 To UBound(a) Step 2
-                    sPost = a(k - 1)
-                    If sPost = "+" Then
+                    sOperator = a(k - 1)
+                    If sOperator = "+" Then
                         sVal = CStr(Val(sVal) + Val(a(k)))
-                    ElseIf sPost = "-" Then
+                    ElseIf sOperator = "-" Then
                         sVal = CStr(Val(sVal) - Val(a(k)))
-                    ElseIf sPost = "*" Then
+                    ElseIf sOperator = "*" Then
                         sVal = CStr(Val(sVal) * Val(a(k)))
-                    ElseIf sPost = "/" Then
+                    ElseIf sOperator = "/" Then
                         sVal = CStr(Val(sVal) / Val(a(k)))
-                    ElseIf sPost = "^" Then
+                    ElseIf sOperator = "^" Then
                         sVal = CStr(Val(sVal) ^ Val(a(k)))
                     Else
                         ' An unrecognised operator appends its operand as a new value instead of
@@ -67,7 +64,7 @@ Friend Module basPxLibAdd
                     End If
                 Next
             Else
-                sVal = CStr(OConv(sdItemNP, sProcessCode))
+                sVal = OConv(sdItemNP, sProcessCode)
             End If
 
             ' Results are rejoined with Chr(253) in input order.

@@ -254,7 +254,6 @@ Module basPxLibrary
 
     Public Function OOPen(ByRef FFILE, ByRef FileVariable) As Boolean
 
-        Dim [TRUE] As Boolean = True
         Dim sAlert As Object
 
         ' Outside the MV data stores, file names are mapped to table names. Example: "DICT
@@ -272,7 +271,7 @@ Module basPxLibrary
         End If
 
         OOPen = UserPort.OOPen(FFILE, FileVariable)
-        If (OOPen = [TRUE]) Then
+        If OOPen Then
             ' Spaces are removed from the returned file variable. Cache keys built from it
             ' elsewhere depend on that exact text.
             FileVariable = Replace(FileVariable, " ", "")
@@ -363,7 +362,6 @@ Module basPxLibrary
     Public Function WWrite(ByRef ITEM, ByRef FileVariable, ByRef ItemID) As Boolean
 
         Dim nArrayIndex As Integer
-        Dim bCache As Boolean
         Dim sAlert As String
 
         If CStr(ItemID) = "" Then
@@ -461,7 +459,6 @@ S200:
     Public Function WWriteU(ByRef ITEM, ByRef FileVariable, ByRef ItemID) As Boolean
 
         Dim i As Integer
-        Dim bCache As Boolean
         Dim sAlert As Object
 
         If CStr(ItemID) = "" Then
@@ -485,7 +482,6 @@ S200:
     Public Function WWriteV(ByRef Value, ByRef FileVariable, ByRef ItemID, ByRef FieldNumber) As Boolean
 
         Dim i As Integer
-        Dim bCache As Boolean
         Dim sAlert As Object
 
         If CStr(ItemID) = "" Then
@@ -511,7 +507,6 @@ S200:
     Public Function WWriteVU(ByRef Value, ByRef FileVariable, ByRef ItemID, ByRef FieldNumber) As Boolean
 
         Dim i As Integer
-        Dim bCache As Boolean
         Dim sAlert As Object
         If CStr(ItemID) = "" Then
             sAlert = "WWRITEVU ALERT, ItemID = '' so exit function (FV = '" & FileVariable & "')"
@@ -570,7 +565,6 @@ S200:
 
     Function ExecutePS(ByVal sCmd As String) As String
 
-        Dim sRSCache As String
         Dim sVerb As String
 
         ExecutePS = UserPort.ExecutePS(sCmd)
@@ -829,10 +823,10 @@ S200:
                                             sb.Append(vbCr & "SubTotal(s)")
                                         End If
                                         For l = 1 To nCount - 1 + bAddIDCol
-                                            If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                                                s = aTotals(l + 1 + (bAddIDCol * -1), 1)
-                                                aTotals(l + 1 + (bAddIDCol * -1), 1) = 0
-                                                s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                                            If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                                                s = aTotals(l + 1 + - bAddIDCol, 1)
+                                                aTotals(l + 1 + - bAddIDCol, 1) = 0
+                                                s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                                                 If s1 > "" Then s = OConv(s, s1)
                                             Else
                                                 s = ""
@@ -928,10 +922,10 @@ S200:
                     sb.Append(vbCr & "SubTotal(s)")
                 End If
                 For l = 1 To nCount - 1 + bAddIDCol
-                    If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                        s = aTotals(l + 1 + (bAddIDCol * -1), 1)
-                        aTotals(l + 1 + (bAddIDCol * -1), 1) = 0
-                        s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                    If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                        s = aTotals(l + 1 + - bAddIDCol, 1)
+                        aTotals(l + 1 + - bAddIDCol, 1) = 0
+                        s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                         If s1 > "" Then s = OConv(s, s1)
                     Else
                         s = ""
@@ -966,9 +960,9 @@ S200:
                 End If
 
                 For l = 0 To nCount - 1 + bAddIDCol
-                    If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                        s = aTotals(l + 1 + (bAddIDCol * -1), 0)
-                        s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                    If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                        s = aTotals(l + 1 + - bAddIDCol, 0)
+                        s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                         If s1 > "" Then s = OConv(s, s1)
                     Else
                         s = ""
@@ -1136,10 +1130,10 @@ S200:
                                 sb.Append(vbCr & "SubTotal(s)")
                             End If
                             For l = 1 To nCount - 1 + bAddIDCol
-                                If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                                    s = aTotals(l + 1 + (bAddIDCol * -1), 1)
-                                    aTotals(l + 1 + (bAddIDCol * -1), 1) = 0
-                                    s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                                    s = aTotals(l + 1 + - bAddIDCol, 1)
+                                    aTotals(l + 1 + - bAddIDCol, 1) = 0
+                                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                                     If s1 > "" Then s = OConv(s, s1)
                                 Else
                                     s = ""
@@ -1219,10 +1213,10 @@ S200:
                 sb.Append(vbCr & "SubTotal(s)")
             End If
             For l = 1 To nCount - 1 + bAddIDCol
-                If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                    s = aTotals(l + 1 + (bAddIDCol * -1), 1)
-                    aTotals(l + 1 + (bAddIDCol * -1), 1) = 0
-                    s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                    s = aTotals(l + 1 + - bAddIDCol, 1)
+                    aTotals(l + 1 + - bAddIDCol, 1) = 0
+                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                     If s1 > "" Then s = OConv(s, s1)
                 Else
                     s = ""
@@ -1257,9 +1251,9 @@ S200:
             End If
 
             For l = 0 To nCount - 1 + bAddIDCol
-                If (Extract(aData(l + 1 + (bAddIDCol * -1)), 4, 0, 0) = "Tø") Then
-                    s = aTotals(l + 1 + (bAddIDCol * -1), 0)
-                    s1 = Trim(Extract(aData(l + 1 + (bAddIDCol * -1)), 7, 0, 0))
+                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
+                    s = aTotals(l + 1 + - bAddIDCol, 0)
+                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
                     If s1 > "" Then s = OConv(s, s1)
                 Else
                     s = ""
@@ -1447,7 +1441,6 @@ Chao:
         'Write an item from the attributes in an Array
 
         Dim nCurItem As Integer
-        Dim bWrite As Boolean
         Dim sDelimiter As String = Chr(254)
         Dim sItem As String
 
@@ -1472,8 +1465,7 @@ Chao:
         sItem = sb.ToString
 
         ' Writes go straight to the port, so a cached copy of this item is not refreshed here.
-        bWrite = UserPort.WWrite(sItem, FileVariable, ItemID)
-        MatWrite = bWrite
+        MatWrite = UserPort.WWrite(sItem, FileVariable, ItemID)
     End Function
 
     Public Function MatWriteU(ByRef ItemArray As Object, ByVal FileVariable As String, ByVal ItemID As String) As Boolean
@@ -1481,7 +1473,6 @@ Chao:
         'Write an item from the attributes in an Array
 
         Dim nCurItem As Integer
-        Dim bWrite As Boolean
         Dim sDelimiter As String = Chr(254)
         Dim sItem As String
 
@@ -1502,18 +1493,15 @@ Chao:
         Next
         sItem = sb.ToString
         ' Same as MatWrite but through WWriteU, and it likewise leaves the item cache untouched.
-        bWrite = UserPort.WWriteU(sItem, FileVariable, ItemID)
-        MatWriteU = bWrite
+        MatWriteU = UserPort.WWriteU(sItem, FileVariable, ItemID)
     End Function
 
     Private Sub CORREL_PROCESS(ByRef sDictItem As String, ByRef sFVDict As String)
         Dim i As Integer
         Dim aCorrelativeParts() As String
-        Dim sMV As String
         Dim sCorrelativeformat As String
         Dim sDict As String
         Dim sVal As String
-        Dim bPermitted As Boolean
         sCorrelativeformat = UCase(Extract(sDictItem, 8, 0, 0))
         ' Only A correlatives that contain N(name) references are rewritten. Example:
         ' "AN(QTY)*N(PRICE)" becomes "A;QTY;*;PRICE". If QTY is attribute 3 and PRICE is attribute
@@ -1528,14 +1516,12 @@ Chao:
             ' operator or a dictionary item with a numeric attribute 2 and no conversion or
             ' correlative. Any other part leaves the dictionary item unchanged.
             For i = 1 To UBound(aCorrelativeParts)
-                sMV = aCorrelativeParts(i)
-                Select Case sMV
+                Select Case aCorrelativeParts(i)
                     Case ":", "+", "-", "/", "*", "^" 'Allowed operands
                     Case Else
                         If RRead(sDict, sFVDict, aCorrelativeParts(i)) Then
                             sVal = Extract(sDict, 2, 0, 0)
-                            bPermitted = IsNumeric(sVal)
-                            If bPermitted And Trim(Extract(sDict, 7, 0, 0)) = "" And Trim(Extract(sDict, 8, 0, 0)) = "" Then
+                            If IsNumeric(sVal) And Trim(Extract(sDict, 7, 0, 0)) = "" And Trim(Extract(sDict, 8, 0, 0)) = "" Then
                                 aCorrelativeParts(i) = sVal
                             Else
                                 Exit Sub
