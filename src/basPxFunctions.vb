@@ -1,10 +1,8 @@
 Option Strict Off
 Option Explicit On
-Imports System.Type
 Imports System.Math
 Imports ADODB
 Imports Scripting
-Imports System.Nullable
 
 
 

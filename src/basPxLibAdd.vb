@@ -1,11 +1,9 @@
 Option Strict Off
 Option Explicit On
 
-Imports System.Type
 Imports System.Math
 Imports ADODB
 Imports Scripting
-Imports System.Nullable
 
 
 Friend Module basPxLibAdd
