@@ -339,8 +339,9 @@ Module basPxLibrary
                 End If
                 bCache = RRead
 
-                ' Only items that were read, from the files listed below, are added to the cache, chosen
-                ' by the second dot-separated field of the file variable, compared in lower case.
+                ' Only items that were read, from the files listed below, are added to the cache,
+                ' chosen by the second dot-separated field of the file variable, compared in lower
+                ' case.
                 sFVOnly = LCase(Field(FileVariable, ".", 2))
                 If Not RRead Then sFVOnly = ""
                 Select Case sFVOnly
@@ -823,10 +824,10 @@ S200:
                                             sb.Append(vbCr & "SubTotal(s)")
                                         End If
                                         For l = 1 To nCount - 1 + bAddIDCol
-                                            If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                                                s = aTotals(l + 1 + - bAddIDCol, 1)
-                                                aTotals(l + 1 + - bAddIDCol, 1) = 0
-                                                s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                                            If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                                                s = aTotals(l + 1 - bAddIDCol, 1)
+                                                aTotals(l + 1 - bAddIDCol, 1) = 0
+                                                s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                                                 If s1 > "" Then s = OConv(s, s1)
                                             Else
                                                 s = ""
@@ -922,10 +923,10 @@ S200:
                     sb.Append(vbCr & "SubTotal(s)")
                 End If
                 For l = 1 To nCount - 1 + bAddIDCol
-                    If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                        s = aTotals(l + 1 + - bAddIDCol, 1)
-                        aTotals(l + 1 + - bAddIDCol, 1) = 0
-                        s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                    If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                        s = aTotals(l + 1 - bAddIDCol, 1)
+                        aTotals(l + 1 - bAddIDCol, 1) = 0
+                        s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                         If s1 > "" Then s = OConv(s, s1)
                     Else
                         s = ""
@@ -960,9 +961,9 @@ S200:
                 End If
 
                 For l = 0 To nCount - 1 + bAddIDCol
-                    If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                        s = aTotals(l + 1 + - bAddIDCol, 0)
-                        s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                    If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                        s = aTotals(l + 1 - bAddIDCol, 0)
+                        s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                         If s1 > "" Then s = OConv(s, s1)
                     Else
                         s = ""
@@ -1130,10 +1131,10 @@ S200:
                                 sb.Append(vbCr & "SubTotal(s)")
                             End If
                             For l = 1 To nCount - 1 + bAddIDCol
-                                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                                    s = aTotals(l + 1 + - bAddIDCol, 1)
-                                    aTotals(l + 1 + - bAddIDCol, 1) = 0
-                                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                                If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                                    s = aTotals(l + 1 - bAddIDCol, 1)
+                                    aTotals(l + 1 - bAddIDCol, 1) = 0
+                                    s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                                     If s1 > "" Then s = OConv(s, s1)
                                 Else
                                     s = ""
@@ -1213,10 +1214,10 @@ S200:
                 sb.Append(vbCr & "SubTotal(s)")
             End If
             For l = 1 To nCount - 1 + bAddIDCol
-                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                    s = aTotals(l + 1 + - bAddIDCol, 1)
-                    aTotals(l + 1 + - bAddIDCol, 1) = 0
-                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                    s = aTotals(l + 1 - bAddIDCol, 1)
+                    aTotals(l + 1 - bAddIDCol, 1) = 0
+                    s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                     If s1 > "" Then s = OConv(s, s1)
                 Else
                     s = ""
@@ -1251,9 +1252,9 @@ S200:
             End If
 
             For l = 0 To nCount - 1 + bAddIDCol
-                If (Extract(aData(l + 1 + - bAddIDCol), 4, 0, 0) = "Tø") Then
-                    s = aTotals(l + 1 + - bAddIDCol, 0)
-                    s1 = Trim(Extract(aData(l + 1 + - bAddIDCol), 7, 0, 0))
+                If (Extract(aData(l + 1 - bAddIDCol), 4, 0, 0) = "Tø") Then
+                    s = aTotals(l + 1 - bAddIDCol, 0)
+                    s1 = Trim(Extract(aData(l + 1 - bAddIDCol), 7, 0, 0))
                     If s1 > "" Then s = OConv(s, s1)
                 Else
                     s = ""
